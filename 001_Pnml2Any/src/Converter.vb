@@ -34,8 +34,9 @@ Public MustInherit Class PnmlConverter
 
 	Public Shared ReadOnly Property Outputting(ByVal ext As String) As PnmlConverter
 		Get
-			' Each converter is built once, on first request, and the same instance is
-			' returned on later calls.
+			' The pnml and pim converters are built once, on first request, and the same
+			' instance is returned on later calls; a bitmap converter is built for each request,
+			' for the extension asked for.
 			Select Case ext
 				Case "pnml"
 					Static pnmlInstance As New Pnml2PnmlConverter
@@ -44,8 +45,9 @@ Public MustInherit Class PnmlConverter
 					Static pimInstance As New Pnml2PimConverter
 					Return pimInstance
 				Case Else
-					Static bitmapconverter As New Pnml2BitmapConverter(ext)
-					Return bitmapconverter
+					' An extension with no image format has no converter.
+					If pnut.ImageFormat("." & ext) Is Nothing Then Return Nothing
+					Return New Pnml2BitmapConverter(ext)
 			End Select
 		End Get
 	End Property
@@ -62,7 +64,7 @@ Public Class Pnml2PnmlConverter
 	End Property
 
 	Protected Overrides Sub ToStdout(ByVal doc As pn.PNMLDocument)
-		Dim writer As New XmlTextWriter(Console.OpenStandardOutput, System.Text.Encoding.UTF8)
+		Dim writer As New XmlTextWriter(Console.OpenStandardOutput, New System.Text.UTF8Encoding(False)) ' no byte order mark, so that the output can be piped back in
 		writer.Formatting = Formatting.Indented
 		pnio.Export(doc, writer)
 		writer.Close()
@@ -147,8 +149,11 @@ Class Pnml2BitmapConverter
 	Protected Overrides Sub ToStdout(ByVal doc As pn.PNMLDocument)
 		Dim bm As Bitmap = pndr.BitmapWithNet(doc, False)
 		Dim stream As System.IO.Stream = Console.OpenStandardOutput
+		' Saved through memory, since some encoders (TIFF) seek, which standard output cannot.
+		Dim buffer As New System.IO.MemoryStream
 		' The format lookup takes a dotted extension, e.g. "png" becomes ".png".
-		bm.Save(stream, pnut.ImageFormat("." & _extension))
+		bm.Save(buffer, pnut.ImageFormat("." & _extension))
+		buffer.WriteTo(stream)
 		stream.Close()
 	End Sub
 

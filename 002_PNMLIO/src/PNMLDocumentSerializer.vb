@@ -134,7 +134,7 @@ Public Class PNMLDocumentSerializer
         Else
             vr = New XmlValidatingReader(PNMLUtilities.XML.TextReaderFromReader(reader))
         End If
-        vr.XmlResolver = Nothing
+        vr.XmlResolver = XmlResolver.ThrowingResolver
 
         If Me.getSchema IsNot Nothing Then
             vr.Schemas.Add(Me.getSchema)

@@ -13,7 +13,7 @@ End Interface
 Public Delegate Sub PNMLValidationEventHandler(ByVal sender As Object, ByVal e As PNMLValidationEventArgs)
 
 Public Module PNMLIO
-    Public Sub CancelOnError(ByVal sender As Object, ByVal e As PNML.PNMLValidationEventArgs)
+    Public Sub CancelOnError(ByVal sender As Object, ByVal e As PNMLValidationEventArgs)
         If (e.SchemaValidationEvent.Severity = System.Xml.Schema.XmlSeverityType.Error) Then
             e.Cancel = True
         End If
@@ -25,7 +25,7 @@ Public Module PNMLIO
     End Function
 
     Public Function Import2(ByVal reader As XmlReader, ByVal errorHandler As PNMLValidationEventHandler, Optional ByVal extSerializer As IPNMLExtensionSerializer = Nothing) As PNMLDocument
-        Static psO As PNMLDocumentSerializer = New PNMLDocumentSerializer(False, errorHandler, extSerializer)
+        Dim psO As PNMLDocumentSerializer = New PNMLDocumentSerializer(False, errorHandler, extSerializer)
         Dim irs As System.Xml.Serialization.IXmlSerializable = psO
         irs.ReadXml(reader)
         reader.Close()
@@ -33,7 +33,7 @@ Public Module PNMLIO
     End Function
 
     Public Sub Export(ByVal doc As PNMLDocument, ByVal writer As XmlWriter, Optional ByVal extSerializer As IPNMLExtensionSerializer = Nothing)
-        Static psO As PNMLDocumentSerializer = New PNMLDocumentSerializer(False, Nothing, extSerializer)
+        Dim psO As PNMLDocumentSerializer = New PNMLDocumentSerializer(False, Nothing, extSerializer)
         Dim irs As System.Xml.Serialization.IXmlSerializable = psO
         CType(irs, PNMLDocumentSerializer).Document = doc
         irs.WriteXml(writer)
@@ -41,7 +41,7 @@ Public Module PNMLIO
     End Sub
 
     Public Sub ExportAsPossiblyMultiple(ByVal doc As PNMLDocument, ByVal writer As XmlWriter, Optional ByVal extSerializer As IPNMLExtensionSerializer = Nothing)
-        Static psO As PNMLDocumentSerializer = New PNMLDocumentSerializer(True, Nothing, extSerializer)
+        Dim psO As PNMLDocumentSerializer = New PNMLDocumentSerializer(True, Nothing, extSerializer)
         Dim irs As System.Xml.Serialization.IXmlSerializable = psO
         CType(irs, PNMLDocumentSerializer).Document = doc
         irs.WriteXml(writer)
@@ -162,9 +162,9 @@ Public Module PNMLIO
             Next
             If lolaString.IndexOf(";", charPos + 1) > 0 Then
                 lblStr = lolaString.Substring(charPos + 1, lolaString.IndexOf(";", charPos + 1) - (charPos + 1)).Trim
-                charPos = lolaString.IndexOf(";", charPos + 1)
                 command = lblStr.Substring(0, lblStr.IndexOf(" "))
                 If command.ToUpper = "MARKING" Then
+                    charPos = lolaString.IndexOf(";", charPos + 1)
                     lblStr = lblStr.Substring(7).Trim
                     tokens = lblStr
                     For Each funcs In tokens.Split(",".ToCharArray)
@@ -189,7 +189,7 @@ Public Module PNMLIO
 nextTransition:
         If command.ToUpper = "TRANSITION" Then
             trName = lblStr.Substring(0, lblStr.IndexOf(" ")).Trim
-            lblStr = lblStr.Substring(lblStr.IndexOf(" ")).Trim
+            lblStr = lblStr.Substring(lblStr.IndexOf(" ")).Trim & " "
             rowTran += 1
             nTransition = New PNMLTransition(False, transPos, transSize, newDoc, trName)
             nTransition.IsTimed = False
@@ -198,20 +198,20 @@ nextTransition:
             command = lblStr.Substring(0, lblStr.IndexOf(" ")).Trim
             lblStr = lblStr.Substring(lblStr.IndexOf(" ")).Trim
             If command.ToUpper = "CONSUME" Then
-                For Each trans In lblStr.Split(",".ToCharArray)
+                For Each trans In lblStr.Split(",".ToCharArray, StringSplitOptions.RemoveEmptyEntries)
                     placeStrings = trans.Split(":".ToCharArray)
                     nTPArc = CType(newDoc.NetElementByID(placeStrings(0).Trim), PNMLPlace)
                     placesTransitions = PNML.Connecting.Connect(nTPArc, nTransition)
                     placesTransitions.Arcs.One.SetNrTokensConsumed(Int32.Parse(placeStrings(1).Trim()))
                 Next 'consume
-                lblStr = lolaString.Substring(charPos + 1, lolaString.IndexOf(";", charPos + 1) - (charPos + 1)).Trim
+                lblStr = lolaString.Substring(charPos + 1, lolaString.IndexOf(";", charPos + 1) - (charPos + 1)).Trim & " "
                 charPos = lolaString.IndexOf(";", charPos + 1)
                 command = lblStr.Substring(0, lblStr.IndexOf(" "))
                 lblStr = lblStr.Substring(lblStr.IndexOf(" ")).Trim
             End If
 
             If command.ToUpper = "PRODUCE" Then
-                For Each trans In lblStr.Split(",".ToCharArray)
+                For Each trans In lblStr.Split(",".ToCharArray, StringSplitOptions.RemoveEmptyEntries)
                     placeStrings = trans.Split(":".ToCharArray)
                     nTPArc = CType(newDoc.NetElementByID(placeStrings(0).Trim), PNMLPlace)
                     placesTransitions = PNML.Connecting.Connect(nTransition, nTPArc)

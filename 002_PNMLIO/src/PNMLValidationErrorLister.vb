@@ -13,7 +13,7 @@ Public Class PNMLValidationErrorLister
         _collector = New TypedEnumerator
     End Sub
     'notice, we do not need the sender
-    Public Sub Collect(ByVal sender As Object, ByVal e As PNMLIO.PNMLValidationEventArgs)
+    Public Sub Collect(ByVal sender As Object, ByVal e As PNMLValidationEventArgs)
         ' Events are kept in the order they are raised.
         _collector.Add(e.SchemaValidationEvent)
 
@@ -23,7 +23,7 @@ Public Class PNMLValidationErrorLister
         Private _indexOfCurrent As Integer
         Private _errors As ArrayList
         Sub New()
-            _indexOfCurrent = 0
+            _indexOfCurrent = -1
             _errors = New ArrayList()
         End Sub
         Public Sub Add(ByVal e As ValidationEventArgs)
@@ -41,13 +41,13 @@ Public Class PNMLValidationErrorLister
             Return _indexOfCurrent < _errors.Count
         End Function
         Sub Reset() Implements ISchemaValidationEventEnumerator.Reset
-            _indexOfCurrent = 0
+            _indexOfCurrent = -1
         End Sub
     End Class
 
     Public Function GetEnumerator() As ISchemaValidationEventEnumerator Implements ISchemaValidationEventEnumerable.GetEnumerator
-        ' Every call returns the same enumerator, so all callers share one position and must Reset
-        ' to start over.
+        ' Every call returns the same enumerator, reset to before the first event.
+        _collector.Reset()
         Return _collector
     End Function
 End Class
