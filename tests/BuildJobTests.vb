@@ -1,5 +1,3 @@
-Imports System.Text.RegularExpressions
-
 ''' <summary>Pnml2Any reads PNML and writes it back.</summary>
 Public Class BuildJobTests
 

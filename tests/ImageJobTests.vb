@@ -1,5 +1,3 @@
-Imports System.Drawing
-
 ''' <summary>Pnml2Any -type=png (and other image types) draws the net.</summary>
 Public Class ImageJobTests
 

@@ -12,8 +12,25 @@ Public MustInherit Class PNMLObject
         End Set
     End Property
 
-    Public Overridable Property Name As String = ""
-    Public Overridable Property Description As String = ""
+    Private _name As String = ""
+    Public Overridable Property Name() As String
+        Get
+            Return _name
+        End Get
+        Set(ByVal value As String)
+            _name = value
+        End Set
+    End Property
+
+    Private _description As String = ""
+    Public Overridable Property Description() As String
+        Get
+            Return _description
+        End Get
+        Set(ByVal value As String)
+            _description = value
+        End Set
+    End Property
 
     ''' <summary>Calls the visit method of <c>visitor</c> for this kind of object.</summary>
     Public MustOverride Sub Accept(ByVal visitor As visitEPNML)
