@@ -3,7 +3,7 @@ Imports PNMLIO
 ''' <summary>PNML is checked against the schema on import.</summary>
 Public Class ValidationTests
 
-    Private Shared Function Errors(ByVal lister As PNMLValidationErrorLister) As List(Of String)
+    Friend Shared Function Errors(ByVal lister As PNMLValidationErrorLister) As List(Of String)
         Dim found As New List(Of String)
         For Each e As ValidationEventArgs In lister
             If e.Severity = XmlSeverityType.Error Then found.Add(e.Message)
