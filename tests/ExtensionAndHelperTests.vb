@@ -61,6 +61,7 @@ Public Class ExtensionAndHelperTests
         Dim content As String = "  " & vbLf & "<?xml version=""1.0""?><pnml><net id=""n""><place id=""p""/></net></pnml>"
         Assert.NotNull(Import(XmlStringReader(content, True)).NetElementByID("p"))
         Assert.Null(Import(XmlStringReader(content, False)))
+        Assert.NotNull(Import(XmlReader.Create(New StringReader(content.Trim))).NetElementByID("p"))
         File.WriteAllText(DataFile("helpers-in.pnml"), content)
         Assert.NotNull(Import(XmlFileReader(DataFile("helpers-in.pnml"), True)).NetElementByID("p"))
         Assert.Null(Import(XmlFileReader(DataFile("helpers-in.pnml"), False)))

@@ -64,7 +64,8 @@ Public Class Pnml2PnmlConverter
 	End Property
 
 	Protected Overrides Sub ToStdout(ByVal doc As pn.PNMLDocument)
-		Dim writer As New XmlTextWriter(Console.OpenStandardOutput, New System.Text.UTF8Encoding(False)) ' no byte order mark, so that the output can be piped back in
+		' No byte order mark, so that the output can be piped back in.
+		Dim writer As New XmlTextWriter(Console.OpenStandardOutput, New System.Text.UTF8Encoding(False))
 		writer.Formatting = Formatting.Indented
 		pnio.Export(doc, writer)
 		writer.Close()
