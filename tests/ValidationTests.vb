@@ -13,11 +13,11 @@ Public Class ValidationTests
 
     <Fact>
     Public Sub RejectsWhatTheSchemaDoesNotHold()
-        Assert.Null(PNMLIO.PNMLIO.Import(XmlFileReader(DataFile("invalid.pnml"), False)))
+        Assert.Null(PNMLIO.PNMLIO.Import(New XmlTextReader(DataFile("invalid.pnml"))))
         Assert.Empty(Pnml2Any("invalid.pnml").Output)
 
         Dim lister As New PNMLValidationErrorLister
-        Dim doc As PNML.PNMLDocument = Import2(XmlFileReader(DataFile("invalid.pnml"), False), AddressOf lister.Collect)
+        Dim doc As PNML.PNMLDocument = Import2(New XmlTextReader(DataFile("invalid.pnml")), AddressOf lister.Collect)
         Assert.IsType(Of PNML.PNMLPlace)(doc.NetElementByID("p1"))
         Assert.IsType(Of PNML.PNMLTransition)(doc.NetElementByID("t1"))
         Assert.Contains(Errors(lister), Function(m) m.Contains("'colour'"))

@@ -134,7 +134,8 @@ Public Class PNMLDocumentSerializer
         Else
             vr = New XmlValidatingReader(PNMLUtilities.XML.TextReaderFromReader(reader))
         End If
-        vr.XmlResolver = XmlResolver.ThrowingResolver
+        ' Opens local files (a reader made from a path reads through it), fetches nothing from the network
+        vr.XmlResolver = XmlResolver.FileSystemResolver
 
         If Me.getSchema IsNot Nothing Then
             vr.Schemas.Add(Me.getSchema)
