@@ -50,6 +50,7 @@ Public Class ImageJobTests
     Public Sub GivesAConverterForEachExtension()
         Assert.Equal("image/png", PnmlConverter.Outputting("png").MimeType)
         Assert.Equal("image/gif", PnmlConverter.Outputting("gif").MimeType)
+        Assert.Equal("application/postscript", PnmlConverter.Outputting("eps").MimeType)
     End Sub
 
 End Class

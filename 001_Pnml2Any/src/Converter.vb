@@ -45,8 +45,6 @@ Public MustInherit Class PnmlConverter
 					Static pimInstance As New Pnml2PimConverter
 					Return pimInstance
 				Case Else
-					' An extension with no image format has no converter.
-					If pnut.ImageFormat("." & ext) Is Nothing Then Return Nothing
 					Return New Pnml2BitmapConverter(ext)
 			End Select
 		End Get

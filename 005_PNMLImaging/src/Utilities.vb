@@ -6,22 +6,14 @@ Public Module Utilities
         Select Case extension.ToLower
             Case ".bmp"
                 Return System.Drawing.Imaging.ImageFormat.Bmp
-            Case ".emf"
-                Return System.Drawing.Imaging.ImageFormat.Emf
-            Case ".exif"
-                Return System.Drawing.Imaging.ImageFormat.Exif
             Case ".gif"
                 Return System.Drawing.Imaging.ImageFormat.Gif
-            Case ".ico"
-                Return System.Drawing.Imaging.ImageFormat.Icon
             Case ".jpg", ".jpeg"
                 Return System.Drawing.Imaging.ImageFormat.Jpeg
             Case ".png"
                 Return System.Drawing.Imaging.ImageFormat.Png
             Case ".tif", ".tiff"
                 Return System.Drawing.Imaging.ImageFormat.Tiff
-            Case ".wmf"
-                Return System.Drawing.Imaging.ImageFormat.Wmf
             Case Else
                 Return Nothing
         End Select
