@@ -16,6 +16,20 @@ Public Class PimJobTests
         Assert.Contains("# initial marking:" & vbLf & "2 0 " & vbLf, fromNet)
         Assert.Contains("# inputs, one line per transition:" & vbLf & "2 0 " & vbLf, fromNet)
         Assert.Contains("# outputs, one line per transition:" & vbLf & "0 1 " & vbLf, fromNet)
+
+        ' Each file of a run writes to the same standard output, which stays open for the next.
+        Dim before As TextWriter = Console.Out
+        Dim out As New StringWriter
+        Console.SetOut(out)
+        Try
+            For Each name As String In {"net.pnml", "pim.pnml"}
+                Console.SetIn(New StreamReader(DataFile(name)))
+                Global.Pnml2Any.PnmlConverter.Outputting("pim").ConvertedStdinToStdout()
+            Next
+        Finally
+            Console.SetOut(before)
+        End Try
+        Assert.Equal(fromNet & expected, out.ToString.Replace(Environment.NewLine, vbLf))
     End Sub
 
 End Class

@@ -130,7 +130,8 @@ Public Class Pnml2PimConverter
 			Next
 			stream.WriteLine()
 		Next
-		stream.Close()
+		' Flushed, not closed: the same standard output takes the result of the next file.
+		stream.Flush()
 	End Sub
 
 End Class

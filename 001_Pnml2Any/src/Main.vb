@@ -41,6 +41,7 @@ Public Module Main
 			For Each file As String In files
 				Console.SetIn(New StreamReader(file))
 				converter.ConvertedStdinToStdout()
+				Console.In.Close()
 			Next
 
 		Catch e As Exception
