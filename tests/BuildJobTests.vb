@@ -33,6 +33,27 @@ Public Class BuildJobTests
     End Sub
 
     <Fact>
+    Public Sub ReadsBackActorsAndFiringWeightsAsWritten()
+        Dim before As Globalization.CultureInfo = Globalization.CultureInfo.CurrentCulture
+        ' A culture whose decimal separator is a comma.
+        Globalization.CultureInfo.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Dim doc As PNML.PNMLDocument = PNMLIO.PNMLIO.Import(PNMLIO.PNMLIO.XmlStringReader(
+                "<pnml><net id=""n""><toolspecific tool=""Yasper""><roles><role id=""r""><name><text>clerk</text></name>" &
+                "<actor><name><text>Ann</text></name></actor></role></roles></toolspecific><transition id=""t"">" &
+                "<toolspecific tool=""Yasper""><firingWeight><text>1.5</text></firingWeight></toolspecific></transition></net></pnml>", False))
+            Dim sb As New StringBuilder
+            PNMLIO.PNMLIO.Export(doc, PNMLIO.PNMLIO.XmlStringWriter(sb))
+            Dim out As New XmlDocument
+            out.LoadXml(sb.ToString)
+            Assert.Equal("Ann", out.SelectSingleNode("//*[local-name()='actor']/*[local-name()='name']").InnerText)
+            Assert.Equal("1.5", out.SelectSingleNode("//transition/toolspecific/firingWeight").InnerText)
+        Finally
+            Globalization.CultureInfo.CurrentCulture = before
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ReportsAMissingFileAndWritesNothingForMalformedXml()
         Dim missing = Pnml2Any("nosuch.pnml")
         Assert.StartsWith("Fatal error: ", missing.Errors)

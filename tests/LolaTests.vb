@@ -19,7 +19,9 @@ Public Class LolaTests
     <Fact>
     Public Sub ReadsAndWritesLola()
         Dim text As String = File.ReadAllText(DataFile("net.lola"))
-        For Each doc As PNMLDocument In {ImportLola(text), ImportLola(New StreamReader(DataFile("net.lola")))}
+        ' Lines may end in any convention, whatever the platform's own.
+        For Each doc As PNMLDocument In {ImportLola(text), ImportLola(New StreamReader(DataFile("net.lola"))),
+                                         ImportLola(text.Replace(vbLf, vbCrLf)), ImportLola(text.Replace(vbLf, vbCr))}
             Assert.Equal({"p1", "p2", "p3"}, doc.place.Select(Function(p) p.Id))
             Assert.Equal({2, 0, 0}, doc.place.Select(Function(p) p.Marking.Count))
             Assert.Equal({"t1", "t2"}, doc.trans.Select(Function(t) t.Id))

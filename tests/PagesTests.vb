@@ -78,6 +78,13 @@ Public Class PagesTests
         Assert.NotNull(page.SelectSingleNode("referencePlace[@id='r1' and @ref='outer']"))
         Assert.NotNull(page.SelectSingleNode("transition[@id='t1']"))
         Assert.NotNull(page.SelectSingleNode("arc[@source='r1' and @target='t1']"))
+
+        ' A reference place may lead to a place of its own net.
+        Dim sameNet As PNMLDocument = Import(XmlStringReader("<pnml><net id=""n""><referencePlace id=""r"" ref=""p""/>" &
+            "<place id=""p""/><transition id=""t""/><arc id=""a"" source=""r"" target=""t""/></net></pnml>", False))
+        Dim p As PNMLPlace = CType(sameNet.NetElementByID("p"), PNMLPlace)
+        Assert.Same(p, CType(sameNet.NetElementByID("r"), PNMLReferencePlace).MyPlace)
+        Assert.Equal(1, CType(sameNet.NetElementByID("t"), PNMLTransition).PreDerefBag.Count(p))
     End Sub
 
 End Class

@@ -85,6 +85,7 @@ Public Class PNMLDocumentSerializer
             Dim schemaXmlReader As XmlTextReader = _
                 New XmlTextReader(PNMLUtilities.Installation.FullPathToFile("XMLSchema\Yasper_EPNML.xsd"))
             Me._schema = XmlSchema.Read(schemaXmlReader, schemaValidityHandler)
+            schemaXmlReader.Close()
             Me._schema.Compile(schemaValidityHandler)
         Catch ex As System.Exception
             ' No console output
@@ -120,7 +121,7 @@ Public Class PNMLDocumentSerializer
             If Me._eventPasser IsNot Nothing Then
                 Dim ea As New PNMLValidationEventArgs(e)
                 Me._eventPasser(sender, ea)
-                Me._cancelled = ea.Cancel
+                If ea.Cancel Then Me._cancelled = True
             End If
         End Sub
 
@@ -349,8 +350,8 @@ Public Class PNMLDocumentSerializer
                 If actorsNodes IsNot Nothing Then
                     For Each actorNode As XmlNode In actorsNodes
                         ' avoid not wellformed but schema valid "documents"
-                        Dim actorName As String = _
-                            getElementValue(actorNode.Item("text"), False, False)
+                        Dim actorName As String = pnmlAttributeValue(actorNode, "name", False)
+                        If actorName = "" Then actorName = getElementValue(actorNode.Item("text"), False, False)
                         role.AddActor(actorName)
                     Next
                 End If
@@ -366,8 +367,8 @@ Public Class PNMLDocumentSerializer
         net.Name = pnmlAttributeValue(netNode, "name", False)
         net.Description = pnmlAttributeValue(netNode, "description", False)
 
-        processAllReferencePlaces(netNode, net, extSerializer)
         processAllPlaces(netNode, net, extSerializer)
+        processAllReferencePlaces(netNode, net, extSerializer)
         processAllTransitions(netNode, net, extSerializer)
         processAllPages(netNode, net, extSerializer)
         processAllComments(netNode, net, extSerializer)
@@ -456,7 +457,7 @@ Public Class PNMLDocumentSerializer
         If dv = "" Then Return 0.0
         Dim result As Double
         Try
-            result = Convert.ToDouble(dv)
+            result = toDouble(dv)
         Catch ex As InvalidCastException
             result = 0.0
         End Try

@@ -27,8 +27,11 @@ Public Module PNMLIO
     Public Function Import2(ByVal reader As XmlReader, ByVal errorHandler As PNMLValidationEventHandler, Optional ByVal extSerializer As IPNMLExtensionSerializer = Nothing) As PNMLDocument
         Dim psO As PNMLDocumentSerializer = New PNMLDocumentSerializer(False, errorHandler, extSerializer)
         Dim irs As System.Xml.Serialization.IXmlSerializable = psO
-        irs.ReadXml(reader)
-        reader.Close()
+        Try
+            irs.ReadXml(reader)
+        Finally
+            reader.Close()
+        End Try
         Return CType(irs, PNMLDocumentSerializer).Document
     End Function
 
@@ -120,7 +123,7 @@ Public Module PNMLIO
 
 
         Dim newDoc As New PNMLDocument
-        lolaString = lolaString.Replace(System.Environment.NewLine, " ")
+        lolaString = lolaString.Replace(vbCrLf, " ").Replace(vbCr, " ").Replace(vbLf, " ")
         Dim charPos As Integer
 
         Dim command As String

@@ -172,7 +172,8 @@ Class XMLHandler
                 If allActorNodes IsNot Nothing Then
                     For Each actorNode As XmlNode In allActorNodes
                         Dim actorName As String = ""
-                        actorName = getElementValue(actorNode("text"), False, False)
+                        actorName = pnmlAttributeValue(actorNode, "name", False)
+                        If actorName = "" Then actorName = getElementValue(actorNode("text"), False, False)
                         r.AddActor(actorName)
                     Next
                 End If
@@ -189,8 +190,8 @@ Class XMLHandler
         net.name = pnmlAttributeValue(netNode, "name", False)
         net.description = pnmlAttributeValue(netNode, "description", False)
 
-        processAllReferencePlaces(netNode, net)
         processAllPlaces(netNode, net)
+        processAllReferencePlaces(netNode, net)
         processAllTransitions(netNode, net)
         processAllPages(netNode, net)
         processAllComments(netNode, net)
