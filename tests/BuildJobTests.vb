@@ -42,10 +42,8 @@ Public Class BuildJobTests
                 "<pnml><net id=""n""><toolspecific tool=""Yasper""><roles><role id=""r""><name><text>clerk</text></name>" &
                 "<actor><name><text>Ann</text></name></actor></role></roles></toolspecific><transition id=""t"">" &
                 "<toolspecific tool=""Yasper""><firingWeight><text>1.5</text></firingWeight></toolspecific></transition></net></pnml>", False))
-            Dim sb As New StringBuilder
-            PNMLIO.PNMLIO.Export(doc, PNMLIO.PNMLIO.XmlStringWriter(sb))
             Dim out As New XmlDocument
-            out.LoadXml(sb.ToString)
+            out.LoadXml(PagesTests.Written(doc, False))
             Assert.Equal("Ann", out.SelectSingleNode("//*[local-name()='actor']/*[local-name()='name']").InnerText)
             Assert.Equal("1.5", out.SelectSingleNode("//transition/toolspecific/firingWeight").InnerText)
         Finally

@@ -10,12 +10,6 @@ Public Class LolaTests
         Return writer.ToString.Replace(Environment.NewLine, vbLf)
     End Function
 
-    Private Shared Function Pnml(ByVal doc As PNMLDocument) As String
-        Dim sb As New StringBuilder
-        Export(doc, XmlStringWriter(sb))
-        Return sb.ToString
-    End Function
-
     <Fact>
     Public Sub ReadsAndWritesLola()
         Dim text As String = File.ReadAllText(DataFile("net.lola"))
@@ -25,7 +19,7 @@ Public Class LolaTests
             Assert.Equal({"p1", "p2", "p3"}, doc.place.Select(Function(p) p.Id))
             Assert.Equal({2, 0, 0}, doc.place.Select(Function(p) p.Marking.Count))
             Assert.Equal({"t1", "t2"}, doc.trans.Select(Function(t) t.Id))
-            Dim pim As String = Pnml2AnyText("-type=pim", Pnml(doc))
+            Dim pim As String = Pnml2AnyText("-type=pim", PagesTests.Written(doc, False))
             Assert.Contains("# inputs, one line per transition:" & vbLf & "2 0 0 " & vbLf & "0 1 1 " & vbLf, pim)
             Assert.Contains("# outputs, one line per transition:" & vbLf & "0 1 1 " & vbLf & "1 0 0 " & vbLf, pim)
             Assert.Equal("PLACE p1, p2, p3;" & vbLf & "MARKING p1: 2;" & vbLf &

@@ -4,7 +4,7 @@ Imports PNMLIO.PNMLIO
 ''' <summary>Several nets in one PNML file, and pages.</summary>
 Public Class PagesTests
 
-    Private Shared Function Written(ByVal doc As PNMLDocument, ByVal asMultiple As Boolean) As String
+    Friend Shared Function Written(ByVal doc As PNMLDocument, ByVal asMultiple As Boolean) As String
         Dim sb As New StringBuilder
         If asMultiple Then ExportAsPossiblyMultiple(doc, XmlStringWriter(sb)) Else Export(doc, XmlStringWriter(sb))
         Return sb.ToString
