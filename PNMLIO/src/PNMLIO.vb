@@ -25,28 +25,28 @@ Public Module PNMLIO
     End Function
 
     Public Function Import2(ByVal reader As XmlReader, ByVal errorHandler As PNMLValidationEventHandler, Optional ByVal extSerializer As IPNMLExtensionSerializer = Nothing) As PNMLDocument
-        Dim psO As PNMLDocumentSerializer = New PNMLDocumentSerializer(False, errorHandler, extSerializer)
-        Dim irs As System.Xml.Serialization.IXmlSerializable = psO
+        Dim serializer As PNMLDocumentSerializer = New PNMLDocumentSerializer(False, errorHandler, extSerializer)
+        Dim irs As System.Xml.Serialization.IXmlSerializable = serializer
         Try
             irs.ReadXml(reader)
         Finally
             reader.Close()
         End Try
-        Return CType(irs, PNMLDocumentSerializer).Document
+        Return serializer.Document
     End Function
 
     Public Sub Export(ByVal doc As PNMLDocument, ByVal writer As XmlWriter, Optional ByVal extSerializer As IPNMLExtensionSerializer = Nothing)
-        Dim psO As PNMLDocumentSerializer = New PNMLDocumentSerializer(False, Nothing, extSerializer)
-        Dim irs As System.Xml.Serialization.IXmlSerializable = psO
-        CType(irs, PNMLDocumentSerializer).Document = doc
+        Dim serializer As PNMLDocumentSerializer = New PNMLDocumentSerializer(False, Nothing, extSerializer)
+        Dim irs As System.Xml.Serialization.IXmlSerializable = serializer
+        serializer.Document = doc
         irs.WriteXml(writer)
         writer.Close()
     End Sub
 
     Public Sub ExportAsPossiblyMultiple(ByVal doc As PNMLDocument, ByVal writer As XmlWriter, Optional ByVal extSerializer As IPNMLExtensionSerializer = Nothing)
-        Dim psO As PNMLDocumentSerializer = New PNMLDocumentSerializer(True, Nothing, extSerializer)
-        Dim irs As System.Xml.Serialization.IXmlSerializable = psO
-        CType(irs, PNMLDocumentSerializer).Document = doc
+        Dim serializer As PNMLDocumentSerializer = New PNMLDocumentSerializer(True, Nothing, extSerializer)
+        Dim irs As System.Xml.Serialization.IXmlSerializable = serializer
+        serializer.Document = doc
         irs.WriteXml(writer)
         writer.Close()
     End Sub
@@ -114,11 +114,11 @@ Public Module PNMLIO
     End Function
 
     Public Function ImportLola(ByVal lolaString As String) As PNMLDocument
-        Dim PlaceInitCapacity As Integer = 20
+        Dim PlaceDiameter As Integer = 20
         Const heightTPplace As Integer = 3
         Dim rowSep As Integer = 10
 
-        Dim TransForbiddenWidth As Integer = 32
+        Dim TransWidth As Integer = 32
         Dim colSep As Integer = 10
 
 
@@ -130,7 +130,7 @@ Public Module PNMLIO
         Dim name As String
 
         Dim places As String
-        Dim trans As String
+        Dim placeWeight As String
         Dim trName As String
 
         Dim rowTran As Integer = 0 'index for nr of emitted transitions
@@ -139,20 +139,20 @@ Public Module PNMLIO
 
         Dim lblStr As String = lolaString.Substring(0, 5)
 
-        Dim placeSize As New Size(PlaceInitCapacity, PlaceInitCapacity)
-        Dim placePos As New Point(PlaceInitCapacity, heightTPplace * TransForbiddenWidth)
+        Dim placeSize As New Size(PlaceDiameter, PlaceDiameter)
+        Dim placePos As New Point(PlaceDiameter, heightTPplace * TransWidth)
         Dim nPlace As PNMLPlace
         Dim tokens As String
         Dim t As Integer
-        Dim funcs As String
+        Dim placeMarking As String
         Dim p As Integer
 
-        Dim transSize As New Size(TransForbiddenWidth, TransForbiddenWidth)
-        Dim transPos As New Point(PlaceInitCapacity * 3, TransForbiddenWidth)
+        Dim transSize As New Size(TransWidth, TransWidth)
+        Dim transPos As New Point(PlaceDiameter * 3, TransWidth)
         Dim nTransition As PNMLTransition
         Dim placeStrings() As String = Nothing
-        Dim nTPArc As PNML.PNMLPlace
-        Dim placesTransitions As IPNMLSelection
+        Dim arcPlace As PNML.PNMLPlace
+        Dim connection As IPNMLSelection
 
         If lblStr.ToUpper = "PLACE" Then
             charPos = lolaString.IndexOf(";")
@@ -160,7 +160,7 @@ Public Module PNMLIO
             places = lblStr
             For Each name In places.Split(",".ToCharArray)
                 nPlace = New PNMLPlace(False, False, placePos, placeSize, newDoc, name.Trim)
-                placePos.Y += rowSep + PlaceInitCapacity
+                placePos.Y += rowSep + PlaceDiameter
                 rowPlace += 1
             Next
             If lolaString.IndexOf(";", charPos + 1) > 0 Then
@@ -170,13 +170,13 @@ Public Module PNMLIO
                     charPos = lolaString.IndexOf(";", charPos + 1)
                     lblStr = lblStr.Substring(7).Trim
                     tokens = lblStr
-                    For Each funcs In tokens.Split(",".ToCharArray)
-                        placeStrings = funcs.Split(":".ToCharArray)
+                    For Each placeMarking In tokens.Split(",".ToCharArray)
+                        placeStrings = placeMarking.Split(":".ToCharArray)
                         t = Int32.Parse(placeStrings(1).Trim)
                         For p = 1 To t
                             CType(newDoc.NetElementByID(placeStrings(0).Trim), PNMLPlace).Marking.Add(New PNMLTokenContent)
                         Next
-                    Next 'funcs
+                    Next 'placeMarking
                 End If
             End If
         End If
@@ -196,16 +196,16 @@ nextTransition:
             rowTran += 1
             nTransition = New PNMLTransition(False, transPos, transSize, newDoc, trName)
             nTransition.IsTimed = False
-            transPos.X += TransForbiddenWidth + colSep
+            transPos.X += TransWidth + colSep
 
             command = lblStr.Substring(0, lblStr.IndexOf(" ")).Trim
             lblStr = lblStr.Substring(lblStr.IndexOf(" ")).Trim
             If command.ToUpper = "CONSUME" Then
-                For Each trans In lblStr.Split(",".ToCharArray, StringSplitOptions.RemoveEmptyEntries)
-                    placeStrings = trans.Split(":".ToCharArray)
-                    nTPArc = CType(newDoc.NetElementByID(placeStrings(0).Trim), PNMLPlace)
-                    placesTransitions = PNML.Connecting.Connect(nTPArc, nTransition)
-                    placesTransitions.Arcs.One.SetNrTokensConsumed(Int32.Parse(placeStrings(1).Trim()))
+                For Each placeWeight In lblStr.Split(",".ToCharArray, StringSplitOptions.RemoveEmptyEntries)
+                    placeStrings = placeWeight.Split(":".ToCharArray)
+                    arcPlace = CType(newDoc.NetElementByID(placeStrings(0).Trim), PNMLPlace)
+                    connection = PNML.Connecting.Connect(arcPlace, nTransition)
+                    connection.Arcs.One.SetNrTokensConsumed(Int32.Parse(placeStrings(1).Trim()))
                 Next 'consume
                 lblStr = lolaString.Substring(charPos + 1, lolaString.IndexOf(";", charPos + 1) - (charPos + 1)).Trim & " "
                 charPos = lolaString.IndexOf(";", charPos + 1)
@@ -214,11 +214,11 @@ nextTransition:
             End If
 
             If command.ToUpper = "PRODUCE" Then
-                For Each trans In lblStr.Split(",".ToCharArray, StringSplitOptions.RemoveEmptyEntries)
-                    placeStrings = trans.Split(":".ToCharArray)
-                    nTPArc = CType(newDoc.NetElementByID(placeStrings(0).Trim), PNMLPlace)
-                    placesTransitions = PNML.Connecting.Connect(nTransition, nTPArc)
-                    placesTransitions.Arcs.One.SetNrTokensProduced(Int32.Parse(placeStrings(1).Trim()))
+                For Each placeWeight In lblStr.Split(",".ToCharArray, StringSplitOptions.RemoveEmptyEntries)
+                    placeStrings = placeWeight.Split(":".ToCharArray)
+                    arcPlace = CType(newDoc.NetElementByID(placeStrings(0).Trim), PNMLPlace)
+                    connection = PNML.Connecting.Connect(nTransition, arcPlace)
+                    connection.Arcs.One.SetNrTokensProduced(Int32.Parse(placeStrings(1).Trim()))
                 Next 'produce
 
             End If

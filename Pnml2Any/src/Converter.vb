@@ -82,10 +82,9 @@ Public Class Pnml2PimConverter
 
 	Protected Overrides Sub ToStdout(ByVal doc As pn.PNMLDocument)
 		Dim trans As New pn.Collections.PNMLTransitions()
-		' The document must be a PNMLNet; otherwise the cast throws an InvalidCastException.
-		trans.AddRange(CType(doc, pn.PNMLNet).trans)
+		trans.AddRange(doc.trans)
 		Dim places As New pn.Collections.PNMLPlaces()
-		places.AddRange(CType(doc, pn.PNMLNet).place)
+		places.AddRange(doc.place)
 		Dim stream As System.IO.TextWriter = Console.Out
 		stream.WriteLine("PIM 1.0")
 		stream.WriteLine("# created with Pnml2Pim, VB.NET version")
