@@ -138,8 +138,8 @@ Public Class PNMLDocumentSerializer
         ' Opens local files (a reader made from a path reads through it), fetches nothing from the network
         vr.XmlResolver = XmlResolver.FileSystemResolver
 
-        If Me.getSchema IsNot Nothing Then
-            vr.Schemas.Add(Me.getSchema)
+        If Me.GetSchema IsNot Nothing Then
+            vr.Schemas.Add(Me.GetSchema)
             vr.ValidationType = ValidationType.Schema
         Else
             vr.ValidationType = ValidationType.None
@@ -620,16 +620,16 @@ Public Class PNMLDocumentSerializer
     Private Shared Function parseAndStoreTransition(ByVal transNode As Xml.XmlNode, _
             ByVal parent As PNML.PNMLNet) As PNML.PNMLTransition
 
-        Dim suchId As String = getAttributeString(transNode, "id")
+        Dim transId As String = getAttributeString(transNode, "id")
         Dim isXor As Boolean = _
             (pnmlAttributeValue(transNode, "type", True).ToUpper() = "XOR")
         Dim pos As Point = parsePosition(transNode)
         Dim sz As Size = parseDimension(transNode, PNML.PNMLNode.DefaultSize)
         Dim t As PNML.PNMLTransition
         If isXor Then
-            t = New PNML.PNMLTransition(True, pos, sz, parent, suchId)
+            t = New PNML.PNMLTransition(True, pos, sz, parent, transId)
         Else
-            t = New PNML.PNMLTransition(False, pos, sz, parent, suchId)
+            t = New PNML.PNMLTransition(False, pos, sz, parent, transId)
         End If
         t.Name = pnmlAttributeValue(transNode, "name", False)
         t.Description = pnmlAttributeValue(transNode, "description", False)
@@ -1421,7 +1421,7 @@ Public Class PNMLDocumentSerializer
             If Not TypeOf arc Is PNML.PNMLTransPlaceArc Then Exit Sub
             Dim proPlArc As PNML.PNMLTransPlaceArc = CType(arc, PNML.PNMLTransPlaceArc)
             If PNML.PNMLTransPlaceArc.IsDirectedChannelType(proPlArc.FullType) Then
-                'OK, it is an yinflow or youtflow
+                'An inflow, outflow or biflow arc: one singular arc per token
                 For i As Integer = 1 To arc.NrTokensConsumed
                     writeSingularArc(proPlArc, "inflow")
                 Next

@@ -124,12 +124,12 @@ Class XMLHandler
 
                 'connect the nets, putting them on a sequence of pages
                 Dim result As New PNMLDocument
-                Dim ypos As Integer = 0
+                Dim i As Integer = 0
                 For Each dcmt As PNMLDocument In arrList
-                    Dim page As New PNMLPage(New Point(ypos * PNMLNode.DefaultSize.Width * 2, PNMLNode.DefaultSize.Height * 2), PNMLNode.DefaultSize, result)
+                    Dim page As New PNMLPage(New Point(i * PNMLNode.DefaultSize.Width * 2, PNMLNode.DefaultSize.Height * 2), PNMLNode.DefaultSize, result)
                     page.net = New PNMLSubNet(page)
                     page.net.CopyFrom(dcmt.NodesThenArcsRO)
-                    ypos += 1
+                    i += 1
                 Next
 
                 Return result
@@ -202,9 +202,9 @@ Class XMLHandler
         'the document size may now be adjusted by upstream processes.
         'but something very wrong must have occurred when the size is negative
         'enforce some sane lowbound here
-        Dim index As Size = Size.Empty
-        If net.Dimension.Height < index.Height Then net.Dimension = New Size(net.Dimension.Width, index.Height)
-        If net.Dimension.Width < index.Width Then net.Dimension = New Size(index.Width, net.Dimension.Height)
+        Dim empty As Size = Size.Empty
+        If net.Dimension.Height < empty.Height Then net.Dimension = New Size(net.Dimension.Width, empty.Height)
+        If net.Dimension.Width < empty.Width Then net.Dimension = New Size(empty.Width, net.Dimension.Height)
 
     End Sub
 
@@ -331,11 +331,11 @@ Class XMLHandler
         Dim id As String = getAttributeString(node, "id")
         Dim isStore As Boolean = False
         If "store" = pnmlAttributeValue(node, "type", True).ToLower Then isStore = True
-        Dim ItemsAreIdentityDependent As Boolean = parseTokenCaseSensitivity(node)
+        Dim isCaseSensitive As Boolean = parseTokenCaseSensitivity(node)
 
         Dim pos As Point = parsePosition(node)
         Dim dim_ As Size = parseDimension(node, PNMLRefOrPlace.DefaultSize)
-        Dim p As New PNMLPlace(isStore, ItemsAreIdentityDependent, pos, dim_, parent, id)
+        Dim p As New PNMLPlace(isStore, isCaseSensitive, pos, dim_, parent, id)
 
         p.name = pnmlAttributeValue(node, "name", False)
         p.description = pnmlAttributeValue(node, "description", False)
@@ -358,9 +358,9 @@ Class XMLHandler
 
         'file cast error, just to store something not disastrous
         Try
-            Dim tmp As XmlNode = yasperSpecificElement(node, "pathGraphics")
-            If tmp IsNot Nothing Then
-                For Each pointNode As XmlNode In tmp.ChildNodes
+            Dim graphicsParent As XmlNode = yasperSpecificElement(node, "pathGraphics")
+            If graphicsParent IsNot Nothing Then
+                For Each pointNode As XmlNode In graphicsParent.ChildNodes
                     Dim x As Integer = getAttributeInt(pointNode, "x")
                     Dim y As Integer = getAttributeInt(pointNode, "y")
                     supportPoints.Add(New Point(x, y))
@@ -384,10 +384,10 @@ Class XMLHandler
 
     Private Function parsePosition(ByVal node As XmlNode) As Point
         Dim pos As Point
-        For Each child1 As XmlNode In yasperSpecificSubElements(node, "graphics")
-            For Each ElementNode As XmlNode In yasperSpecificSubElements(child1, "position")
-                pos.X = getAttributeInt(ElementNode, "x")
-                pos.Y = getAttributeInt(ElementNode, "y")
+        For Each graph As XmlNode In yasperSpecificSubElements(node, "graphics")
+            For Each posNode As XmlNode In yasperSpecificSubElements(graph, "position")
+                pos.X = getAttributeInt(posNode, "x")
+                pos.Y = getAttributeInt(posNode, "y")
                 Return pos
             Next
         Next
@@ -396,11 +396,11 @@ Class XMLHandler
 
     Private Function parseDimension(ByVal node As XmlNode, ByVal defaultSize As Size) As Size
         Dim dim_ As Size
-        For Each child1 As XmlNode In yasperSpecificSubElements(node, "graphics")
-            For Each ElementNode As XmlNode In yasperSpecificSubElements(child1, "dimension")
-                dim_.Width = getAttributeInt(ElementNode, "x")
+        For Each graph As XmlNode In yasperSpecificSubElements(node, "graphics")
+            For Each dimNode As XmlNode In yasperSpecificSubElements(graph, "dimension")
+                dim_.Width = getAttributeInt(dimNode, "x")
                 If dim_.Width = 0 Then dim_.Width = defaultSize.Width
-                dim_.Height = getAttributeInt(ElementNode, "y")
+                dim_.Height = getAttributeInt(dimNode, "y")
                 If dim_.Height = 0 Then dim_.Height = defaultSize.Height
                 Return dim_
             Next
@@ -540,13 +540,13 @@ Class XMLHandler
         Dim trans As PNMLTransition = Nothing
         Dim place As PNMLRefOrPlace = Nothing
         Try
-            Dim source1 As PNMLNetElement = parent.document.NetElementByID(sourceId)
-            Dim target1 As PNMLNetElement = parent.document.NetElementByID(targetId)
-            If (source1 Is Nothing OrElse target1 Is Nothing) Then Return Nothing
-            If TypeOf (source1) Is PNMLTransition Then trans = CType(source1, PNMLTransition)
-            If TypeOf (target1) Is PNMLTransition Then trans = CType(target1, PNMLTransition)
-            If TypeOf (source1) Is PNMLRefOrPlace Then place = CType(source1, PNMLRefOrPlace)
-            If TypeOf (target1) Is PNMLRefOrPlace Then place = CType(target1, PNMLRefOrPlace)
+            Dim source As PNMLNetElement = parent.document.NetElementByID(sourceId)
+            Dim target As PNMLNetElement = parent.document.NetElementByID(targetId)
+            If (source Is Nothing OrElse target Is Nothing) Then Return Nothing
+            If TypeOf (source) Is PNMLTransition Then trans = CType(source, PNMLTransition)
+            If TypeOf (target) Is PNMLTransition Then trans = CType(target, PNMLTransition)
+            If TypeOf (source) Is PNMLRefOrPlace Then place = CType(source, PNMLRefOrPlace)
+            If TypeOf (target) Is PNMLRefOrPlace Then place = CType(target, PNMLRefOrPlace)
         Catch
             Return Nothing
         End Try
@@ -563,7 +563,7 @@ Class XMLHandler
                 End If
             End If
 
-            Dim HasDirectCapacity As Boolean = place.CanBeConnectedTo
+            Dim wasConnectable As Boolean = place.CanBeConnectedTo
             Dim arc As New PNMLTransPlaceArc(type, trans, place, id)
 
             'if this place was not connectable before, see if there is already a stub arc to it
@@ -574,7 +574,7 @@ Class XMLHandler
                     Exit For
                 End If
             Next
-            If (Not HasDirectCapacity AndAlso former Is Nothing) Then
+            If (Not wasConnectable AndAlso former Is Nothing) Then
                 arc.Delete()
                 Return Nothing
             End If
@@ -637,10 +637,10 @@ Class XMLHandler
         End Try
         If allConnectionNodes Is Nothing Then Exit Sub
 
-        For Each roleNode As XmlNode In allConnectionNodes
+        For Each weightNode As XmlNode In allConnectionNodes
             Try
-                Dim place As PNMLRefOrPlace = CType(trans.document.NetElementByID(getAttributeString(roleNode, "connection")), PNMLRefOrPlace)
-                Dim weight As Double = pnmlDoubleAttributeValue(roleNode, "weight")
+                Dim place As PNMLRefOrPlace = CType(trans.document.NetElementByID(getAttributeString(weightNode, "connection")), PNMLRefOrPlace)
+                Dim weight As Double = pnmlDoubleAttributeValue(weightNode, "weight")
                 If weight = 0 OrElse weight = 1 OrElse Not trans.Postset.Contains(place) Then Continue For
                 trans.OutputWeight(place) = weight
             Catch ex As Exception
@@ -883,8 +883,8 @@ Class XMLHandler
 
         Private Shared ReadOnly Property containsNonPage(ByVal net As PNMLNet) As Boolean
             Get
-                For Each nete As PNMLNetElement In net.NodesThenArcsRO
-                    If Not (TypeOf (nete) Is PNMLPage) Then Return True
+                For Each element As PNMLNetElement In net.NodesThenArcsRO
+                    If Not (TypeOf (element) Is PNMLPage) Then Return True
                 Next
                 Return False
             End Get
@@ -897,19 +897,19 @@ Class XMLHandler
                 Exit Sub
             End If
 
-            Dim vertPages As New Collections.PNMLSortableNodes(AddressOf byCx)
+            Dim sortedPages As New Collections.PNMLSortableNodes(AddressOf byCx)
             For Each pge As PNMLPage In doc.page
-                vertPages.Add(pge)
+                sortedPages.Add(pge)
             Next
 
-            If (vertPages.Count <= 1) Then
+            If (sortedPages.Count <= 1) Then
                 visitNet(doc) 'upcast is a hack, now beautified by the containsNonPage method
                 Exit Sub
             End If
 
             'else sort them so the nets might be in the correct order
-            vertPages.Sort()
-            For Each pge As PNMLPage In vertPages
+            sortedPages.Sort()
+            For Each pge As PNMLPage In sortedPages
                 visitNet(pge.net) 'subnets always need a page; even the net page, signaling it in the toolspecifics.
             Next
         End Sub
